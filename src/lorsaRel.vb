@@ -61,7 +61,7 @@ Implements System.IDisposable
 
 
     Private Declare Function dzGetModuleHandle Lib "Coredll.dll" Alias "GetModuleHandle" ( _
-        ByVal lpModuleName As String) As IntPtr
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpModuleName As String) As IntPtr
 
 
     Private Declare Function GetActiveWindow Lib "coredll.dll" ( _
@@ -138,8 +138,8 @@ Implements System.IDisposable
     End Structure
 
     Private Declare Function FindWindow Lib "coredll.dll" ( _
-        ByVal lpClassName As String, _
-        ByVal lpWindowName As String _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String _
         ) As IntPtr
 
     Private Declare Function SetForegroundWindow _
