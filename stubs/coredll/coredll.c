@@ -216,8 +216,7 @@ int SetWindowPos(intptr_t h, int after, int x, int y, int cx, int cy, int flags)
         else {
             to = window_index(after);
             if (to < 0 || to == i) return 1;
-            if (to > i) to--;
-            to++;
+            if (to < i) to++; /* just behind it, counted without h */
         }
         move_window(i, to);
     }
