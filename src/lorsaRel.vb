@@ -32,7 +32,7 @@ Implements System.IDisposable
     Const GW_OWNER = 4
     Const GW_CHILD = 5
 
-    Private Declare Function dzSetWindowLong Lib "coredll.dll" Alias "SetWindowLongA" ( _
+    Private Declare Function dzSetWindowLong Lib "coredll.dll" Alias "SetWindowLongW" ( _
         ByVal hwnd As IntPtr, _
         ByVal nIndex As Integer, _
         ByVal dwNewLong As Integer) As Integer
@@ -46,7 +46,7 @@ Implements System.IDisposable
         ByVal cy As Integer, _
         ByVal wFlags As Integer) As Integer
 
-    Private Declare Function dzGetWindowLong Lib "coredll.dll" Alias "GetWindowLongA" ( _
+    Private Declare Function dzGetWindowLong Lib "coredll.dll" Alias "GetWindowLongW" ( _
         ByVal hwnd As IntPtr, _
         ByVal nIndex As Integer) As Integer
 
@@ -126,7 +126,7 @@ Implements System.IDisposable
     Private Declare Function dzGetTickCount Lib "coredll.dll" Alias "GetTickCount" ( _
     ) As Integer
 
-    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS) As Boolean
+    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS, ByVal fUpdate As Boolean) As Boolean
 
     Protected Friend Structure SPS
         Public b1 As Byte
@@ -135,6 +135,12 @@ Implements System.IDisposable
         Public b4 As Byte
         Public i1 As Integer
         Public i2 As Integer
+        Public b5 As Byte
+        Public b6 As Byte
+        Public b7 As Byte
+        Public b8 As Byte
+        Public i3 As Integer
+        Public i4 As Integer
     End Structure
 
     Private Declare Function FindWindow Lib "coredll.dll" ( _
@@ -431,7 +437,7 @@ Implements System.IDisposable
         Dim ret As Boolean
         Try
             ' sp starts as all zeros, and ret plays no part in the value returned.
-            ret = GetSystemPowerStatus(sp)
+            ret = GetSystemPowerStatus(sp, True)
             Return sp.b1
         Catch ex As Exception
             Return 0
@@ -442,7 +448,7 @@ Implements System.IDisposable
         Dim sp As SPS
         Dim ret As Boolean
         Try
-            ret = GetSystemPowerStatus(sp)
+            ret = GetSystemPowerStatus(sp, True)
             ' b3 is returned as the battery percentage, where the native call uses 255 for an
             ' unknown level.
             Return sp.b3

@@ -151,8 +151,8 @@ Namespace Win32Processes
 
         ''' <summary>
         ''' Returns the ids of processes whose file name without extension matches applicationName,
-        ''' ignoring case. For example, "\Windows\foo.exe" matches "FOO". Returns Nothing when the
-        ''' snapshot gives no first record.
+        ''' ignoring case. For example, "\Windows\foo.exe" matches "FOO". Returns Nothing when
+        ''' nothing matches or the snapshot gives no first record.
         ''' </summary>
         Private Shared Function GetProcessByName(ByVal applicationName As String) As Integer()
             Dim pids() As Integer
@@ -169,10 +169,10 @@ Namespace Win32Processes
                 Dim i As Integer
                 i = 0
                 Do
-                    ReDim Preserve pids(i)
                     Dim pe32Item As dzPROCESSENTRY32 = New dzPROCESSENTRY32(peData)
                     Dim name As String = Path.GetFileNameWithoutExtension(pe32Item.Name)
                     If (0 = String.Compare(name, AppName, True)) Then
+                        ReDim Preserve pids(i)
                         pids(i) = pe32Item.th32ProcessID
                         i = i + 1
                     End If
@@ -304,7 +304,7 @@ Namespace Win32Processes
                 pcPriClassBase = Convert.ToInt32(GetUInt(aData, PriClassBaseOffset))
                 dwFlags = GetUInt(aData, dwFlagsOffset)
                 ' The decoded text still holds the trailing null padding. Name trims it off.
-                szExeFile = GetString(aData, ExeFileOffset, MAX_PATH)
+                szExeFile = GetString(aData, ExeFileOffset, MAX_PATH * 2)
                 th32MemoryBase = GetUInt(aData, MemoryBaseOffset)
                 th32AccessKey = GetUInt(aData, AccessKeyOffset)
             End Sub

@@ -173,7 +173,7 @@ int SetWindowText(intptr_t h, const char *text, int cch) {
     return 1;
 }
 
-int GetWindowLongA(intptr_t h, int index) {
+int GetWindowLongW(intptr_t h, int index) {
     Window *w = find_window(h);
     if (w)
         for (int i = 0; i < w->nlongs; i++)
@@ -181,7 +181,7 @@ int GetWindowLongA(intptr_t h, int index) {
     return 0;
 }
 
-int SetWindowLongA(intptr_t h, int index, int value) {
+int SetWindowLongW(intptr_t h, int index, int value) {
     Window *w = find_window(h);
     int i, before;
     if (!w) return 0;
@@ -314,14 +314,19 @@ int GetTickCount(void) {
     return (int)((now.tv_sec - started.tv_sec) * 1000 + (now.tv_nsec - started.tv_nsec) / 1000000);
 }
 
-int GetSystemPowerStatusEx(unsigned char *ps) {
+/* The whole SYSTEM_POWER_STATUS_EX, 24 bytes: main battery, then the backup battery (unknown). */
+int GetSystemPowerStatusEx(unsigned char *ps, int update) {
     int unknown = -1;
+    (void)update;
     if (!loaded) load();
-    memset(ps, 0, 12);
+    memset(ps, 0, 24);
     ps[0] = have_power ? ac_line : 255;
     ps[2] = have_power ? battery : 255;
     memcpy(ps + 4, &unknown, 4);
     memcpy(ps + 8, &unknown, 4);
+    ps[14] = 255;
+    memcpy(ps + 16, &unknown, 4);
+    memcpy(ps + 20, &unknown, 4);
     return 1;
 }
 
