@@ -129,18 +129,18 @@ Implements System.IDisposable
     Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS, ByVal fUpdate As Boolean) As Boolean
 
     Protected Friend Structure SPS
-        Public b1 As Byte
-        Public b2 As Byte
-        Public b3 As Byte
-        Public b4 As Byte
-        Public i1 As Integer
-        Public i2 As Integer
-        Public b5 As Byte
-        Public b6 As Byte
-        Public b7 As Byte
-        Public b8 As Byte
-        Public i3 As Integer
-        Public i4 As Integer
+        Public ACLineStatus As Byte
+        Public BatteryFlag As Byte
+        Public BatteryLifePercent As Byte
+        Public Reserved1 As Byte
+        Public BatteryLifeTime As Integer
+        Public BatteryFullLifeTime As Integer
+        Public Reserved2 As Byte
+        Public BackupBatteryFlag As Byte
+        Public BackupBatteryLifePercent As Byte
+        Public Reserved3 As Byte
+        Public BackupBatteryLifeTime As Integer
+        Public BackupBatteryFullLifeTime As Integer
     End Structure
 
     Private Declare Function FindWindow Lib "coredll.dll" ( _
@@ -438,7 +438,7 @@ Implements System.IDisposable
         Try
             ' sp starts as all zeros, and ret plays no part in the value returned.
             ret = GetSystemPowerStatus(sp, True)
-            Return sp.b1
+            Return sp.ACLineStatus
         Catch ex As Exception
             Return 0
         End Try
@@ -449,9 +449,8 @@ Implements System.IDisposable
         Dim ret As Boolean
         Try
             ret = GetSystemPowerStatus(sp, True)
-            ' b3 is returned as the battery percentage, where the native call uses 255 for an
-            ' unknown level.
-            Return sp.b3
+            ' The native call uses 255 for an unknown level.
+            Return sp.BatteryLifePercent
         Catch ex As Exception
             Return 0
         End Try
