@@ -159,7 +159,6 @@ Implements System.IDisposable
     ''' </summary>
     Private Function LoadAssembly(ByVal AssemblyName As String) As Boolean
         Try
-            Dim asm As System.Reflection.Assembly = _
             System.Reflection.Assembly.LoadFrom(AssemblyName)
         Catch ex As Exception
             Return False
@@ -182,8 +181,7 @@ Implements System.IDisposable
     End Function
 
     Public Function GetParent(ByVal hWnd As Integer) As Integer
-        Dim p As IntPtr = dzGetParent(New IntPtr(hWnd))
-        Return p.ToInt32
+        Return dzGetParent(New IntPtr(hWnd)).ToInt32
     End Function
 
     Public Function IsWindow(ByVal hWnd As Integer) As Boolean
@@ -207,7 +205,6 @@ Implements System.IDisposable
     End Function
 
     Public Function GetModuleHandle(ByVal ModuleName As String) As Integer
-        Dim ModuleHandle As IntPtr
         Dim m As String
         ' The text "NULL", in any case, becomes Nothing so the native call gets a null pointer.
         ' ModuleName itself must not be Nothing, or ToUpper throws.
@@ -217,16 +214,13 @@ Implements System.IDisposable
             m = ModuleName
         End If
         ' A null name asks for the module handle of the calling process.
-        ModuleHandle = dzGetModuleHandle(m)
-        Return ModuleHandle.ToInt32
+        Return dzGetModuleHandle(m).ToInt32
     End Function
 
     Public Function GetActiveWindowHandle() As Integer
-        Dim p As IntPtr = GetActiveWindow()
-        Return p.ToInt32
+        Return GetActiveWindow().ToInt32
     End Function
     Public Function GetWindowHandle(ByVal ClassName As String, ByVal WindowName As String) As Integer
-        Dim ph As IntPtr
         Dim c, w As String
         ' The same "NULL" rule as GetModuleHandle applies. Both arguments must be given, and a
         ' null one matches any class or any title.
@@ -240,9 +234,8 @@ Implements System.IDisposable
         Else
             w = WindowName
         End If
-        ph = FindWindow(c, w)
         ' 0 means no window matched.
-        Return ph.ToInt32
+        Return FindWindow(c, w).ToInt32
     End Function
 
     Public Function GetClassName(ByVal hWnd As Integer, ByVal StrLen As Integer) As String
@@ -302,10 +295,9 @@ Implements System.IDisposable
         ' A bound of 4 gives five elements. Only 0 to 3 are filled, as left, top, right and
         ' bottom, and element 4 stays 0.
         Dim r(4) As Integer
-        Dim o As Integer
         ' wr starts as all zeros.
         Dim wr As RECT
-        o = dzGetWindowRect(New IntPtr(hWnd), wr)
+        dzGetWindowRect(New IntPtr(hWnd), wr)
         r(0) = wr.Left
         r(1) = wr.Top
         r(2) = wr.Right
@@ -434,10 +426,9 @@ Implements System.IDisposable
 
     Public Function GetACLineStatus() As Integer
         Dim sp As SPS
-        Dim ret As Boolean
         Try
-            ' sp starts as all zeros, and ret plays no part in the value returned.
-            ret = GetSystemPowerStatus(sp, True)
+            ' sp starts as all zeros.
+            GetSystemPowerStatus(sp, True)
             Return sp.ACLineStatus
         Catch ex As Exception
             Return 0
@@ -446,9 +437,8 @@ Implements System.IDisposable
 
     Public Function GetBatteryLifePercent() As Integer
         Dim sp As SPS
-        Dim ret As Boolean
         Try
-            ret = GetSystemPowerStatus(sp, True)
+            GetSystemPowerStatus(sp, True)
             ' The native call uses 255 for an unknown level.
             Return sp.BatteryLifePercent
         Catch ex As Exception

@@ -119,7 +119,7 @@ Namespace Win32Processes
                 ' the same as when an exception is caught.
                 If ret = 0 Then
                     ReDim Preserve pids(0)
-                    pids(0) = CType(Nothing, Integer)
+                    pids(0) = "0"
                     Return pids
                 End If
                 i = 0
@@ -138,7 +138,7 @@ Namespace Win32Processes
 
             Catch
                 ReDim Preserve pids(0)
-                pids(0) = CType(Nothing, Integer)
+                pids(0) = "0"
                 Return pids
             Finally
                 ' Runs on every path, including the early returns above, so the snapshot handle is
@@ -203,7 +203,7 @@ Namespace Win32Processes
                 Dim ret As Integer = Process32First(hSnapshot, l_Data)
                 If ret = 0 Then
                     ReDim Preserve l_Processes(0)
-                    l_Processes(0) = CType(Nothing, Integer)
+                    l_Processes(0) = "0"
                     Return l_Processes
                 End If
                 i = 0
@@ -301,7 +301,7 @@ Namespace Win32Processes
                 th32ParentProcessID = GetUInt(aData, ParentProcessIDOffset)
                 ' The priority class is stored as 4 bytes at offset 28 even though the field is
                 ' Long.
-                pcPriClassBase = Convert.ToInt32(GetUInt(aData, PriClassBaseOffset))
+                pcPriClassBase = GetUInt(aData, PriClassBaseOffset)
                 dwFlags = GetUInt(aData, dwFlagsOffset)
                 ' The decoded text still holds the trailing null padding. Name trims it off.
                 szExeFile = GetString(aData, ExeFileOffset, MAX_PATH * 2)
@@ -323,17 +323,13 @@ Namespace Win32Processes
             End Function
 
             Private Shared Sub SetUShort(ByVal aData() As Byte, ByVal Offset As Integer, ByVal Value As Integer)
-
-                ' Fix drops any fraction before narrowing. Values outside the Int16 range throw on
-                ' conversion.
-                Dim lBytes() As Byte = BitConverter.GetBytes(CType(Fix(Value), Int16))
+                ' Values outside the Int16 range throw on conversion.
+                Dim lBytes() As Byte = BitConverter.GetBytes(CType(Value, Int16))
                 Buffer.BlockCopy(lBytes, 0, aData, Offset, lBytes.Length)
             End Sub
 
             Private Shared Function GetString(ByVal aData() As Byte, ByVal Offset As Integer, ByVal Length As Integer) As String
-                Dim lString As String
-                lString = System.Text.Encoding.Unicode.GetString(aData, Offset, Length)
-                Return lString
+                Return System.Text.Encoding.Unicode.GetString(aData, Offset, Length)
             End Function
 
             Private Shared Sub SetString(ByVal aData() As Byte, ByVal Offset As Integer, ByVal Value As String)
@@ -358,7 +354,7 @@ Namespace Win32Processes
             ''' </summary>
             Protected Friend ReadOnly Property Name() As String
                 Get
-                    Return szExeFile.Substring(0, (szExeFile.IndexOf(Chr(0))))
+                    Return szExeFile.Substring(0, szExeFile.IndexOf(Chr(0)))
                 End Get
             End Property
 
