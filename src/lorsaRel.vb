@@ -193,7 +193,7 @@ Implements System.IDisposable
     End Function
 
     Public Shared Function GetProcessHandle(ByVal ProcessName As String) As Integer
-        Return dzProcesses.GetProcessHandler(ProcessName)
+        Return dzProcesses.GetProcessId(ProcessName)
     End Function
 
     Public Function GetProcesses() As String()
@@ -201,7 +201,7 @@ Implements System.IDisposable
     End Function
 
     Public Function KillProcess(ByVal ProcessName As String) As Boolean
-        Return dzProcesses.Kill(dzProcesses.GetProcessHandler(ProcessName))
+        Return dzProcesses.Kill(dzProcesses.GetProcessId(ProcessName))
     End Function
 
     Public Function GetModuleHandle(ByVal ModuleName As String) As Integer

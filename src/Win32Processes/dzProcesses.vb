@@ -80,8 +80,8 @@ Namespace Win32Processes
         Private Sub New()
         End Sub
 
-        Private Shared Function KillProcess(ByVal ProcessHandler As IntPtr) As Boolean
-            Return TerminateProcess(ProcessHandler, 0)
+        Private Shared Function KillProcess(ByVal hProcess As IntPtr) As Boolean
+            Return TerminateProcess(hProcess, 0)
         End Function
 
         ''' <summary>
@@ -226,7 +226,7 @@ Namespace Win32Processes
         ''' Returns the id of the first process whose file name without extension matches, ignoring
         ''' case. Returns 0 when nothing matches or the snapshot is empty.
         ''' </summary>
-        Protected Friend Shared Function GetProcessHandler(ByVal applicationName As String) As Integer
+        Protected Friend Shared Function GetProcessId(ByVal applicationName As String) As Integer
             Dim appName As String = Path.GetFileNameWithoutExtension(applicationName)
             Dim hSnapshot As IntPtr = System.IntPtr.Zero
             Try
