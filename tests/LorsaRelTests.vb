@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs of lorsaRel, called as a caller would, on the sample device (stubs/coredll/device.txt):
+''' What lorsaRel does, called as a caller would, on the sample device (stubs/coredll/device.txt):
 ''' processes NK.EXE 1, device.exe 35, shell32.exe 42, RobotPanel.exe 77; top-level windows 100
 ''' HHTaskBar, 200 RobotMain "Robot Panel" (children 201 "Start", 202 "Stop" hidden), 300 Desktop;
 ''' modules 4096 lorsaDemo.exe, 8192 coredll.dll; AC line 1, battery 87. Each test starts on a
@@ -20,31 +20,31 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job01_ListsTheProcesses()
+    Public Sub ListsTheProcesses()
         Assert.Equal(New String() {"NK.EXE", "device.exe", "shell32.exe", "RobotPanel.exe"}, l.GetProcesses())
     End Sub
 
     <Fact>
-    Public Sub Job02_FindsAProcessIdByNameWithoutPathExtensionOrCase()
+    Public Sub FindsAProcessIdByNameWithoutPathExtensionOrCase()
         Assert.Equal(77, lorsaRel.lorsaRel.GetProcessHandle("\Windows\robotpanel.EXE"))
     End Sub
 
     <Fact>
-    Public Sub Job03_KillsAProcessByName()
+    Public Sub KillsAProcessByName()
         Assert.True(l.KillProcess("RobotPanel.exe"))
         Assert.Equal(0, lorsaRel.lorsaRel.GetProcessHandle("RobotPanel"))
         Assert.Equal(3, l.GetProcesses().Length)
     End Sub
 
     <Fact>
-    Public Sub Job04_FindsAWindowByClassAndTitle()
+    Public Sub FindsAWindowByClassAndTitle()
         Assert.Equal(200, l.GetWindowHandle("RobotMain", "Robot Panel"))
         Assert.Equal(300, l.GetWindowHandle("NULL", "Desktop"))
         Assert.Equal(0, l.GetWindowHandle("Desktop", "Robot Panel"))
     End Sub
 
     <Fact>
-    Public Sub Job05_ReadsClassAndTextAndSetsText()
+    Public Sub ReadsClassAndTextAndSetsText()
         Assert.Equal("RobotMain", l.GetClassName(200, 64))
         Assert.Equal("Robot Panel", l.GetWindowText(200, 64))
         Assert.Equal("1", l.SetWindowText(200, "Robot Idle"))
@@ -52,7 +52,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job06_ReadsAndSetsWindowLongValues()
+    Public Sub ReadsAndSetsWindowLongValues()
         Assert.Equal(0, l.SetWindowLong(200, -16, &H10000000))
         Assert.Equal(&H10000000, l.GetWindowLong(200, -16))
         Assert.Equal(&H10000000, l.SetWindowLong(200, -16, 7))
@@ -60,7 +60,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job07_MovesSizesAndReordersAWindow()
+    Public Sub MovesSizesAndReordersAWindow()
         Assert.Equal(1, l.SetWindowPos(200, 1, 5, 6, 100, 50, 0))
         Assert.Equal(New Integer() {5, 6, 105, 56, 0}, l.GetWindowRect(200))
         Assert.Equal(0, l.GetWindowNext(200))
@@ -71,7 +71,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job08_AsksAboutAWindow()
+    Public Sub AsksAboutAWindow()
         Assert.True(l.IsWindow(201))
         Assert.False(l.IsWindow(999))
         Assert.True(l.IsWindowVisible(201))
@@ -81,7 +81,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job09_ShowsAndHidesAWindow()
+    Public Sub ShowsAndHidesAWindow()
         Assert.Equal(0, l.ShowWindow(202, 5))
         Assert.True(l.IsWindowVisible(202))
         Assert.Equal(1, l.ShowWindow(200, 0))
@@ -89,7 +89,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job10_WalksTheWindows()
+    Public Sub WalksTheWindows()
         Assert.Equal(100, l.GetWindowFirst(300))
         Assert.Equal(200, l.GetWindowNext(100))
         Assert.Equal(0, l.GetWindowNext(300))
@@ -99,7 +99,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job11_PostsMessagesAndWmCloseClosesTheWindow()
+    Public Sub PostsMessagesAndWmCloseClosesTheWindow()
         Assert.True(l.PostMessage(201, &H100, 0, 0))
         Assert.True(l.IsWindow(201))
         Assert.True(l.PostMessage(201, WM_CLOSE, 0, 0))
@@ -112,7 +112,7 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job12_BringsAWindowToTheFront()
+    Public Sub BringsAWindowToTheFront()
         Assert.Equal(0, l.GetActiveWindowHandle())
         Assert.True(l.BringWindowToFront("Desktop"))
         Assert.Equal(300, l.GetActiveWindowHandle())
@@ -122,13 +122,13 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job13_GetsAModuleHandle()
+    Public Sub GetsAModuleHandle()
         Assert.Equal(4096, l.GetModuleHandle("NULL"))
         Assert.Equal(8192, l.GetModuleHandle("COREDLL.dll"))
     End Sub
 
     <Fact>
-    Public Sub Job14_SoftResetBringsTheDeviceBackToItsFile()
+    Public Sub SoftResetBringsTheDeviceBackToItsFile()
         l.KillProcess("device")
         l.PostMessage(200, WM_CLOSE, 0, 0)
         l.BringWindowToFront("Desktop")
@@ -140,25 +140,25 @@ Public Class LorsaRelTests
     End Sub
 
     <Fact>
-    Public Sub Job15_SoundsAMessageBeep()
+    Public Sub SoundsAMessageBeep()
         Assert.Equal(1, l.MessageBeep(&H40))
     End Sub
 
     <Fact>
-    Public Sub Job16_ReadsTheTickCount()
+    Public Sub ReadsTheTickCount()
         Dim before As Integer = l.GetTickCount()
         System.Threading.Thread.Sleep(100)
         Assert.InRange(l.GetTickCount() - before, 99, 10000)
     End Sub
 
     <Fact>
-    Public Sub Job17_ReadsThePowerStatus()
+    Public Sub ReadsThePowerStatus()
         Assert.Equal(1, l.GetACLineStatus())
         Assert.Equal(87, l.GetBatteryLifePercent())
     End Sub
 
     <Fact>
-    Public Sub Job18_SwitchesTheInputPanel()
+    Public Sub SwitchesTheInputPanel()
         l.InputPanel = True
         Assert.True(l.InputPanel)
         l.InputPanel = False
